@@ -130,6 +130,150 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocks
 
 #End Region
 
+#Region "EXECUTE FUNCTION"
+
+    ''' <summary>
+    ''' Loads every sheet of the equipment Excel file whose name starts with cXLSXSheetNamePrefix
+    ''' into a table of that name (columns "header|unit|side", see updateBlockFromTableColumns),
+    ''' then creates the label blocks with createEqpBlocks in one transaction, which is committed
+    ''' only when that succeeded.
+    ''' </summary>
+    Public Overrides Function executeFunction(ByVal AcadDoc As Autodesk.AutoCAD.ApplicationServices.Document) As Boolean
+
+        'Check Condition for all module-functions (if module was activated by TORTERIO_MOD...)
+        If Me.IsActivated(System.Reflection.Assembly.GetExecutingAssembly) Then
+
+            Dim dRetVal As Boolean = True
+            Dim dExcelPack As OfficeOpenXml.ExcelPackage = Nothing
+            Dim dDocLock As Autodesk.AutoCAD.ApplicationServices.DocumentLock = Nothing
+            Dim TrAct As Transaction = Nothing
+            Dim dEquipmentDetailsDS As DataSet = Nothing
+            ' Trimmed text of a cell, "" for an empty one.
+            Dim dCellText As Func(Of OfficeOpenXml.ExcelWorksheet, Integer, Integer, String) = _
+                Function(wsh, row, col) If(wsh.Cells(row, col).Value Is Nothing, "", wsh.Cells(row, col).Value.ToString.Trim)
+
+            Try
+                '#Equipment-Details file: the property when valid, else asked from the user
+                Dim dFileName As String = pEquipmentXLSXFileName
+                If Not (dFileName.Trim.Length > 0 AndAlso My.Computer.FileSystem.FileExists(dFileName) AndAlso dFileName.ToUpper.EndsWith(".XLSX")) Then
+                    dFileName = getFileNameXLSX(pEquipmentXLSXFileName, AcadDoc.Name)
+                    If Not (dFileName.Length > 0 AndAlso My.Computer.FileSystem.FileExists(dFileName) AndAlso dFileName.ToUpper.EndsWith(".XLSX")) Then
+                        MessageAdd2("No valid Filename specified for Equipment-Details / Kein gültiger Dateiname für Equipment-Details angegeben, function cancelled.", Nothing, MsgTypes.Standard, False, Nothing)
+                        Return False
+                    End If
+                End If
+
+                '#One table per equipment sheet
+                Try
+                    dExcelPack = New OfficeOpenXml.ExcelPackage(New System.IO.FileInfo(dFileName))
+                    dEquipmentDetailsDS = New DataSet
+                    For Each dSheet As OfficeOpenXml.ExcelWorksheet In dExcelPack.Workbook.Worksheets
+                        If dSheet.Name.ToUpper.StartsWith(cXLSXSheetNamePrefix) Then
+                            ' A sheet needs a header and a data value in its first column.
+                            If dCellText(dSheet, XLSXSheetRow_AttNameLine1, 1).Length > 0 AndAlso dCellText(dSheet, XLSXSheetRow_DataStart, 1).Length > 0 Then
+                                Dim dTable As DataTable = dEquipmentDetailsDS.Tables.Add(dSheet.Name)
+                                ' Columns up to the first empty header cell. Names: "HEADER",
+                                ' "HEADER|unit" or "HEADER|unit|side" (unit may be empty), so
+                                ' part 0, 1 and 2 of the name are header, unit and side.
+                                Dim dCol As Integer = 1
+                                Do While dCellText(dSheet, XLSXSheetRow_AttNameLine1, dCol).Length > 0
+                                    Dim dColName As String = dCellText(dSheet, XLSXSheetRow_AttNameLine1, dCol)
+                                    Dim dUnit As String = dCellText(dSheet, XLSXSheetRow_AttNameLine2, dCol)
+                                    Dim dSide As String = dCellText(dSheet, XLSXSheetRow_AttNameLine3, dCol)
+                                    If dSide.Length > 0 Then
+                                        dColName &= EQPLabelBlockGlobals.cXLSXAttNameSeparator & dUnit & EQPLabelBlockGlobals.cXLSXAttNameSeparator & dSide
+                                    ElseIf dUnit.Length > 0 Then
+                                        dColName &= EQPLabelBlockGlobals.cXLSXAttNameSeparator & dUnit
+                                    End If
+                                    dTable.Columns.Add(dColName, GetType(String))
+                                    dCol += 1
+                                Loop
+                                ' Rows from XLSXSheetRow_DataStart up to the first blank row;
+                                ' empty cells stay DBNull.
+                                Dim dRowIdx As Integer = XLSXSheetRow_DataStart
+                                Do
+                                    Dim dNewRow As DataRow = dTable.NewRow
+                                    Dim dRowWithData As Boolean = False
+                                    For dC As Integer = 1 To dTable.Columns.Count
+                                        Dim dVal As String = dCellText(dSheet, dRowIdx, dC)
+                                        If dVal.Length > 0 Then
+                                            dNewRow(dC - 1) = dVal
+                                            dRowWithData = True
+                                        End If
+                                    Next
+                                    If Not dRowWithData Then Exit Do
+                                    dTable.Rows.Add(dNewRow)
+                                    dRowIdx += 1
+                                Loop
+                            Else
+                                MessageAdd2("Sheet '" & dSheet.Name & "' does not contain EQP-Data / Tabelle enthält keine EQP-Daten.", Nothing, MsgTypes.Standard, False, Nothing)
+                            End If
+                        Else
+                            MessageAdd2("Sheet-Name '" & dSheet.Name & "' does not start with '" & cXLSXSheetNamePrefix & "' / Tabellenname beginnt nicht mit '" & cXLSXSheetNamePrefix & "'.", Nothing, MsgTypes.Standard, False, Nothing)
+                        End If
+                    Next
+                Catch ex As Exception
+                    MessageAdd2("Error accessing the Equipment-Details file ('" & dFileName & "') / Fehler beim Zugriff auf die Equipment-Details-Datei, function cancelled.", ex, MsgTypes.Standard, False, Nothing)
+                    Return False
+                End Try
+
+                If dEquipmentDetailsDS.Tables.Count = 0 Then
+                    MessageAdd2("No valid data found within Equipment-Details file ('" & dFileName & "') / Keine gültigen Daten in der Equipment-Details-Datei gefunden, function cancelled.", Nothing, MsgTypes.Standard, False, Nothing)
+                    Return False
+                End If
+
+                '#Group order = order of the tables (sheets)
+                Dim dGroupOrder(dEquipmentDetailsDS.Tables.Count - 1) As String
+                For dI As Integer = 0 To dEquipmentDetailsDS.Tables.Count - 1
+                    dGroupOrder(dI) = dEquipmentDetailsDS.Tables(dI).TableName
+                Next
+
+                dDocLock = AcadDoc.LockDocument()
+                TrAct = AcadDoc.Database.TransactionManager.StartTransaction()
+                ' createEqpBlocks erases the old labels before it can fail, so the transaction is
+                ' committed only on success.
+                If createEqpBlocks(AcadDoc.Database, TrAct, dGroupOrder, dEquipmentDetailsDS) Then
+                    TrAct.Commit()
+                Else
+                    dRetVal = False
+                End If
+
+            Catch ex As Exception
+                MessageAdd2("Error during 'executeFunction' / Fehler bei Ausführung von 'executeFunction'.", ex, MsgTypes.Standard, False, Nothing)
+                dRetVal = False
+            Finally
+                If Not TrAct Is Nothing Then
+                    TrAct.Dispose()
+                    TrAct = Nothing
+                End If
+                If Not dDocLock Is Nothing Then
+                    dDocLock.Dispose()
+                    dDocLock = Nothing
+                End If
+                If Not dEquipmentDetailsDS Is Nothing Then
+                    dEquipmentDetailsDS.Dispose()
+                    dEquipmentDetailsDS = Nothing
+                End If
+                If Not dExcelPack Is Nothing Then
+                    dExcelPack.Dispose()
+                    dExcelPack = Nothing
+                End If
+            End Try
+
+            Return dRetVal
+        Else
+            If LanguageCodeShort.ToUpper.StartsWith("DE") Then
+                MessageAdd2("Modul nicht aktiviert (" & TORTERIORegAppName & "/" & System.Reflection.Assembly.GetExecutingAssembly.GetName().Name & ").", Nothing, MsgTypes.Standard, False, Nothing)
+            Else
+                MessageAdd2("Module not activated (" & TORTERIORegAppName & "/" & System.Reflection.Assembly.GetExecutingAssembly.GetName().Name & ").", Nothing, MsgTypes.Standard, False, Nothing)
+            End If
+            Return False
+        End If
+
+    End Function
+
+#End Region
+
 #Region "FUNCTIONS "
 
     ''' <summary>

@@ -126,6 +126,10 @@ Friend Class EQPLabelBlockGlobals
   End Class
 
   Friend Class myEquipmentBlockItem
+    Friend Enum DescriptionSource
+      XLSXSheet = 2 'type 2 of getEquipmentBlockItem: the key is the sheet where the row is found
+    End Enum
+
     Private pEquipmentBlRef As Autodesk.AutoCAD.DatabaseServices.BlockReference
     Private pAttval_ITEMNR As String = ""
     Private pAttval_KEY As String = ""
