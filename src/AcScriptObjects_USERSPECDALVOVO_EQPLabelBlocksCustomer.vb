@@ -551,7 +551,7 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocksCustomer
             If Not BlRef.AttributeCollection Is Nothing Then
                 For Each ObjID As ObjectId In BlRef.AttributeCollection
                     If ObjID.IsValid AndAlso Not ObjID.IsErased Then
-                        Dim AttRef As AttributeReference = TrAct.GetObject(ObjID, OpenMode.ForWrite)
+                        Dim AttRef As AttributeReference = TrAct.GetObject(ObjID, OpenMode.ForRead)
                         For Each column As System.Data.DataColumn In Row.Table.Columns
                             Dim ColumnName As String = column.ColumnName.ToUpper()
                             ' A column name is either the bare header or "header|unit" (see the
