@@ -384,8 +384,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             o.pWrite = True
         End Sub
 
+        ''' <summary>A new object stays open for write until the transaction it was added in ends.</summary>
         Friend Sub Added(o As DBObject)
-            If pStack.Count > 0 Then TopTransaction.pNew.Add(o)
+            If pStack.Count = 0 Then Return
+            TopTransaction.pNew.Add(o)
+            o.pWrite = True
         End Sub
 
         ''' <summary>Ends a transaction: the outer one, or the drawing itself, takes over what it did.</summary>
