@@ -102,7 +102,7 @@ Friend Class EQPLabelBlockGlobals
     ''' <summary>
     ''' Bounds are inclusive and only X and Y are tested, so Z is ignored.
     ''' </summary>
-    Function isPointInExtents(ByRef Pnt As Autodesk.AutoCAD.Geometry.Point3d) As Boolean
+    Function isPointInExtents(ByVal Pnt As Autodesk.AutoCAD.Geometry.Point3d) As Boolean
       Dim ret As Boolean = False
       If Pnt.X >= pBorderExtents.MinPoint.X AndAlso Pnt.X <= pBorderExtents.MaxPoint.X Then
         If Pnt.Y >= pBorderExtents.MinPoint.Y AndAlso Pnt.Y <= pBorderExtents.MaxPoint.Y Then

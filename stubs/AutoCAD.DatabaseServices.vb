@@ -563,13 +563,14 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
 
         ''' <summary>
-        ''' Copies block table records of another database into this one's block table (owner), with
-        ''' their entities, the blocks they reference and the layers they use. With
-        ''' DuplicateRecordCloning.Ignore a block that exists here already is kept and mapped.
+        ''' Copies block table records of this database into the block table (owner) of another one,
+        ''' as AutoCAD's sourceDb.WblockCloneObjects does, with their entities, the blocks they
+        ''' reference and the layers they use. With DuplicateRecordCloning.Ignore a block that exists
+        ''' there already is kept and mapped.
         ''' </summary>
         Public Sub WblockCloneObjects(ids As ObjectIdCollection, owner As ObjectId, mapping As IdMapping, cloning As DuplicateRecordCloning, deferTranslation As Boolean)
             For Each id As ObjectId In ids
-                CloneBlockFrom(DirectCast(id.Obj, BlockTableRecord), mapping, cloning)
+                owner.Database.CloneBlockFrom(DirectCast(id.Obj, BlockTableRecord), mapping, cloning)
             Next
         End Sub
 

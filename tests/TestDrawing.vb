@@ -93,6 +93,7 @@ Public Class TestDrawing
     ''' <summary>An Excel file: each sheet as its name and rows of cells from row 11 on (header, unit, side, then data from row 14).</summary>
     Public Shared Function Xlsx(fileName As String, ParamArray sheets As KeyValuePair(Of String, String()())()) As String
         Dim path As String = IO.Path.Combine(Folder, fileName)
+        IO.File.Delete(path)
         Using pkg As New OfficeOpenXml.ExcelPackage(New IO.FileInfo(path))
             For Each s As KeyValuePair(Of String, String()()) In sheets
                 Dim ws As OfficeOpenXml.ExcelWorksheet = pkg.Workbook.Worksheets.Add(s.Key)
