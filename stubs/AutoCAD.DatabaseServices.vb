@@ -259,8 +259,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend pOwner As ObjectId
         Friend pErased As Boolean
         Friend pWrite As Boolean
-        ''' <summary>Extended data: application name, then its values (DXF group codes 1001 and 1000).</summary>
-        Friend pXData As List(Of String)
 
         Friend MustOverride ReadOnly Property RxClass As RXClass
 
@@ -339,7 +337,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         ''' <summary>A copy of all fields with lists of its own, for Clone and for the undo of a transaction.</summary>
         Friend Overridable Function Copy() As DBObject
             Dim c As DBObject = DirectCast(MemberwiseClone(), DBObject)
-            If pXData IsNot Nothing Then c.pXData = New List(Of String)(pXData)
             Return c
         End Function
 

@@ -16,8 +16,7 @@
 ' - Dynamic parameters are stored as extended data of the application TORTERIO_DYN, one 1000
 '   "NAME=VALUE" each: on a BLOCK its parameters with their defaults (BlockTableRecord.pDynParams), on
 '   an INSERT the reference's own values (BlockReference.pDynValues). Values that parse as a number
-'   (invariant culture) read back as Double, others as String. The extended data of one other
-'   application (DBObject.pXData: its name and 1000 strings) is kept as well.
+'   (invariant culture) read back as Double, others as String. Other extended data is skipped.
 
 Imports System.Globalization
 Imports System.Text
@@ -207,7 +206,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End If
             Dim c As Integer = CInt(Math.Abs(r.Num(62, 7))) ' negative: the layer is off
             layer.Color = Color.FromColorIndex(ColorMethod.ByAci, CShort(If(c < 1 OrElse c > 255, 7, c)))
-            layer.pXData = r.XData(Function(a) a <> DynApp)
         End Sub
 
         ''' <summary>The block of that name, made (with its BLOCK_RECORD's handle, if any) when there is none yet.</summary>
@@ -228,7 +226,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Rekey(block, If(blockRecords.TryGetValue(name, br), br.Handle(), r.Handle()))
             block.Origin = r.Point(10)
             ReadDyn(r, block.pDynParams)
-            block.pXData = r.XData(Function(a) a <> DynApp)
             Return block
         End Function
 
@@ -277,7 +274,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Dim c As Integer = CInt(r.Num(62, 256))
             ent.Color = Color.FromColorIndex(ColorMethod.ByAci, CShort(If(c < 0 OrElse c > 256, 256, c)))
             ent.Visible = r.Num(60) <> 1
-            ent.pXData = r.XData(Function(a) a <> DynApp)
             Return ent
         End Function
 
@@ -321,7 +317,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 NextHandle += 1
             End Sub
 
-            ''' <summary>The dynamic parameters (TORTERIO_DYN), then the object's other extended data.</summary>
+            ''' <summary>The dynamic parameters as extended data of TORTERIO_DYN.</summary>
             Public Sub XData(o As DBObject, dyn As Dictionary(Of String, Object))
                 If dyn IsNot Nothing AndAlso dyn.Count > 0 Then
                     P(1001, DynApp)
@@ -329,13 +325,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                         P(1000, kv.Key & "=" & If(TypeOf kv.Value Is Double, DirectCast(kv.Value, Double).ToString("R", Inv), Convert.ToString(kv.Value, Inv)))
                     Next
                 End If
-                If o.pXData Is Nothing OrElse o.pXData.Count = 0 Then Return
-                Dim app As String = o.pXData(0).ToUpperInvariant()
-                If Not Apps.Contains(app) Then Apps.Add(app)
-                P(1001, app)
-                For Each s As String In o.pXData.Skip(1)
-                    P(1000, s)
-                Next
             End Sub
 
             Public Sub Table(name As String, count As Integer)
@@ -371,7 +360,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 Dim c As Integer = layer.Color.ColorIndex
                 w.P(0, "LAYER") : w.P(5, layer.pHandle.ToString("X")) : w.P(2, layer.Name) : w.P(70, 0)
                 w.P(62, If(c < 1 OrElse c > 255, 7, c)) : w.P(6, "CONTINUOUS")
-                w.XData(layer, Nothing)
             Next
             w.P(0, "ENDTAB") : w.Table("STYLE", 1)
             w.P(0, "STYLE") : w.P(2, "STANDARD") : w.P(70, 0) : w.N(40, 0) : w.N(41, 1) : w.N(50, 0) : w.P(71, 0) : w.N(42, 2.5) : w.P(3, "txt") : w.P(4, "")
