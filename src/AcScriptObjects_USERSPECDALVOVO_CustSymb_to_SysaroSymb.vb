@@ -315,6 +315,13 @@ Imports TORTERIO.TORTERIOTools
                                             TORTERIOMessaging.MessageAdd2("No block-definition '" & SourceBlName & "' found (in current dwg-file and also not template file defined)´.")
                                         End If
                                     End If
+                                Else
+                                    doit = False
+                                    If CBoxBase.LanguageCodeShort.ToUpper.StartsWith("DE") Then
+                                        TORTERIOMessaging.MessageAdd2("Keine Blockdefinition '" + SourceBlName & "' in aktueller DWG oder angegebener Vorlagendatei gefunden.")
+                                    Else
+                                        TORTERIOMessaging.MessageAdd2("No block-definition '" & SourceBlName & "' found (in current dwg-file and also not template file defined)´.")
+                                    End If
                                 End If
                             Else
                                 doit = False

@@ -873,7 +873,7 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocks
                                     If Not dLayerDetailBlock.IsWriteEnabled Then dLayerDetailBlock.UpgradeOpen()
                                     BlockRefMove_noMatrix(TrAct, dLayerDetailBlock, New Point3d(dLblBl_Pos_X, dLblBl_Pos_Y, 0))
                                     dLblBl_Pos_X = dLayerDetailBlock.GeometricExtents.MaxPoint.X
-                                    dLblBl_LastHeight = 0
+                                    dLblBl_LastHeight = Math.Abs(dLayerDetailBlock.GeometricExtents.MaxPoint.Y - dLayerDetailBlock.GeometricExtents.MinPoint.Y)
                                     ' Later overflows in this group copy this copy, which already
                                     ' sits at the start of a row.
                                     dLblBR_Ref = dLayerDetailBlock
@@ -999,8 +999,10 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocks
                                         BlockRefSetAttValue(TrAct, BlRef.AttributeCollection, cEQPLabelBlock_AttDetailValueA3, dAttrRefValue, False, False)
                                     End If
                                 ElseIf (colI = 4 AndAlso Not MultiLingual) OrElse (colI = 5 AndAlso MultiLingual) Then
-                                    BlockRefSetAttValue(TrAct, BlRef.AttributeCollection, cEQPLabelBlock_AttDetailValueHeaderSubB, dTempAr(2).ToString, False, False)
-                                    BlockRefSetAttValue(TrAct, BlRef.AttributeCollection, cEQPLabelBlock_AttDetailValueB3, dAttrRefValue, False, False)
+                                    If dTempAr.GetUpperBound(0) >= 2 Then
+                                        BlockRefSetAttValue(TrAct, BlRef.AttributeCollection, cEQPLabelBlock_AttDetailValueHeaderSubB, dTempAr(2).ToString, False, False)
+                                        BlockRefSetAttValue(TrAct, BlRef.AttributeCollection, cEQPLabelBlock_AttDetailValueB3, dAttrRefValue, False, False)
+                                    End If
                                     dTab = 1
                                 ElseIf (colI > 4 AndAlso Not MultiLingual) OrElse colI > 5 Then
                                     If (colI Mod 2 <> 0 AndAlso Not MultiLingual) OrElse (colI Mod 2 = 0 AndAlso MultiLingual) Then
@@ -1090,7 +1092,7 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocks
                             Dim dAttrefCurrent As AttributeReference = TrAct.GetObject(objID, OpenMode.ForRead)
                             If dAttrefCurrent.Tag Like dTagIdent AndAlso dAttrefCurrent.Tag <> dAttRefLast.Tag Then
                                 'Same group, move to correct position...
-                                dAttrefCurrent.UpgradeOpen()
+                                If Not dAttrefCurrent.IsWriteEnabled Then dAttrefCurrent.UpgradeOpen()
                                 Dim dMatrix As Matrix3d = Matrix3d.Displacement(New Vector3d(dMinX_Ref - getAttRef_ExtentsMinX(dAttrefCurrent), 0, 0))
                                 dAttrefCurrent.TransformBy(dMatrix)
                             Else

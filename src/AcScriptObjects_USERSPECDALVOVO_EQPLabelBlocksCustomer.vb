@@ -503,11 +503,6 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocksCustomer
                                     If BlRefIDIns.IsValid Then
                                         BlRefIns = TrAct.GetObject(BlRefIDIns, OpenMode.ForRead)
                                         BlRefExtents = BlRefIns.GeometricExtents
-                                        ' This tracks the tallest label in the current row and is
-                                        ' used as the row height on the next wrap.
-                                        If EQPLabelLineHeight < (CDbl(BlRefExtents.MaxPoint.Y) - CDbl(BlRefExtents.MinPoint.Y)) Then
-                                            EQPLabelLineHeight = CDbl(BlRefExtents.MaxPoint.Y) - CDbl(BlRefExtents.MinPoint.Y)
-                                        End If
 
                                         updateBlockFromTableColumns(TrAct, BlRefIns, myeqpl.XLSXRow)
 
@@ -531,6 +526,11 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocksCustomer
 
                                     EQPLabelLineHeight = 0
                                 End If
+                                ' This tracks the tallest label in the current row, after a
+                                ' possible wrap, and is used as the row height on the next wrap.
+                                If EQPLabelLineHeight < (CDbl(BlRefExtents.MaxPoint.Y) - CDbl(BlRefExtents.MinPoint.Y)) Then
+                                    EQPLabelLineHeight = CDbl(BlRefExtents.MaxPoint.Y) - CDbl(BlRefExtents.MinPoint.Y)
+                                End If
                                 ' The extents are from before a possible move. Only the width is
                                 ' used, so the next label starts right after this one in either
                                 ' row.
@@ -551,7 +551,7 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocksCustomer
             If Not BlRef.AttributeCollection Is Nothing Then
                 For Each ObjID As ObjectId In BlRef.AttributeCollection
                     If ObjID.IsValid AndAlso Not ObjID.IsErased Then
-                        Dim AttRef As AttributeReference = TrAct.GetObject(ObjID, OpenMode.ForRead)
+                        Dim AttRef As AttributeReference = TrAct.GetObject(ObjID, OpenMode.ForWrite)
                         For Each column As System.Data.DataColumn In Row.Table.Columns
                             Dim ColumnName As String = column.ColumnName.ToUpper()
                             ' A column name is either the bare header or "header|unit" (see the

@@ -86,6 +86,7 @@ Friend Class EQPLabelBlockGlobals
     If myOFD.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
       myRetStr = myOFD.FileName
     End If
+    myOFD.Dispose()
     getFileNameXLSX = myRetStr
   End Function
 
@@ -144,11 +145,11 @@ Friend Class EQPLabelBlockGlobals
       pAttval_BLNAME = BLNAME
 
       ' The KEY attribute names the table to search, and rows are matched on the "ITEM NO" column,
-      ' which has a space. Only the first matching row is linked.
+      ' which has a space, regardless of case. Only the first matching row is linked.
       If Not DS Is Nothing AndAlso DS.Tables.Count > 0 AndAlso DS.Tables.Contains(pAttval_KEY) Then
         Dim DT As System.Data.DataTable = DS.Tables(pAttval_KEY)
         For Each dRow As System.Data.DataRow In DT.Rows
-          If dRow.Item("ITEM NO").ToString().ToUpper() = pAttval_ITEMNR Then
+          If dRow.Item("ITEM NO").ToString().ToUpper() = pAttval_ITEMNR.ToUpper() Then
             If Not DT.Columns.Contains("EQPitem") Then
               ' The EQPitem column is added on the first match, so each linked row points back to
               ' its block item.
@@ -175,14 +176,14 @@ Friend Class EQPLabelBlockGlobals
         For Each DT As System.Data.DataTable In DS.Tables
           For Each dRow As System.Data.DataRow In DT.Rows
             Dim rowITEMNR As String = ""
-            ' ITEM_NO takes precedence over SYSARO_ITEM_NO when a table has both. Rows with an empty
-            ' item number never match.
+            ' ITEM_NO takes precedence over SYSARO_ITEM_NO when a table has both, matched regardless
+            ' of case. Rows with an empty item number never match.
             If dRow.Table.Columns.Contains("ITEM_NO") Then
               rowITEMNR = dRow.Item("ITEM_NO").ToString().ToUpper()
             ElseIf dRow.Table.Columns.Contains("SYSARO_ITEM_NO") Then
               rowITEMNR = dRow.Item("SYSARO_ITEM_NO").ToString().ToUpper()
             End If
-            If Not String.IsNullOrEmpty(rowITEMNR) AndAlso rowITEMNR = pAttval_ITEMNR Then
+            If Not String.IsNullOrEmpty(rowITEMNR) AndAlso rowITEMNR = pAttval_ITEMNR.ToUpper() Then
               If Not foundRowAlready Then
                 If Not DT.Columns.Contains("EQPitem") Then
                   DT.Columns.Add("EQPitem", GetType(EQPLabelBlockGlobals.myEquipmentBlockItem))

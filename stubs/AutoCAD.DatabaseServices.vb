@@ -3,7 +3,8 @@
 ' API documents them:
 ' - Objects are reached through ObjectIds and opened in a transaction; a property set on an object
 '   of the database that is not open for write throws eNotOpenForWrite. Opening an object again in
-'   the same transaction keeps the highest open mode.
+'   the same transaction keeps the highest open mode; UpgradeOpen on an object open for write throws
+'   eWasOpenForWrite.
 ' - A transaction disposed without Commit leaves the drawing as it was: each object keeps a copy of
 '   its fields from the moment it is first opened for write, and objects added since are dropped.
 ' - Extents: lines exactly; a text is estimated as a box of its height by 0.8 x height per character
@@ -308,10 +309,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             If Not IsWriteEnabled Then Throw New Runtime.Exception(Runtime.ErrorStatus.NotOpenForWrite)
         End Sub
 
+        ''' <summary>Opens the object for write; one already open for write throws eWasOpenForWrite.</summary>
         Public Sub UpgradeOpen()
-            If pDb IsNot Nothing AndAlso Not pWrite AndAlso Not pDb.pLoading Then
-                pDb.TransactionManager.OpenForWrite(Me)
-            End If
+            If pDb Is Nothing OrElse pDb.pLoading Then Return
+            If pWrite Then Throw New Runtime.Exception(Runtime.ErrorStatus.WasOpenForWrite)
+            pDb.TransactionManager.OpenForWrite(Me)
         End Sub
 
         Public Sub [Erase]()
@@ -431,7 +433,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Function GetObject(id As ObjectId, mode As OpenMode, openErased As Boolean) As DBObject
             If id.Obj Is Nothing Then Throw New Runtime.Exception(Runtime.ErrorStatus.NullObjectId)
             If id.Obj.IsErased AndAlso Not openErased Then Throw New Runtime.Exception(Runtime.ErrorStatus.WasErased)
-            If mode = OpenMode.ForWrite Then id.Obj.UpgradeOpen()
+            If mode = OpenMode.ForWrite AndAlso Not id.Obj.IsWriteEnabled Then id.Obj.UpgradeOpen()
             Return id.Obj
         End Function
 
@@ -1285,7 +1287,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             pScale = New Scale3d(pScale.X * xDir.Length, pScale.Y * yDir.Length, pScale.Z)
             For Each id As ObjectId In pAttIds
                 If pDb IsNot Nothing AndAlso Not IsWriteEnabled Then Continue For
-                id.Obj.UpgradeOpen()
+                If Not id.Obj.IsWriteEnabled Then id.Obj.UpgradeOpen()
                 DirectCast(id.Obj, AttributeReference).ApplyTransform(m)
             Next
         End Sub

@@ -11,6 +11,7 @@ Namespace Autodesk.AutoCAD.Runtime
         NullObjectId = 61
         WasErased = 84
         NotOpenForWrite = 82
+        WasOpenForWrite = 83
         NoDatabase = 90
         NotApplicable = 3
         InvalidExtents = 122

@@ -105,7 +105,7 @@ Namespace TORTERIO.TORTERIOAcadConn
                 If id.IsErased Then Continue For
                 Dim att As AttributeReference = TrAct.GetObject(id, OpenMode.ForRead)
                 If Matches(att.Tag.ToUpper()) Then
-                    If Mode = OpenMode.ForWrite Then att.UpgradeOpen()
+                    If Mode = OpenMode.ForWrite AndAlso Not att.IsWriteEnabled Then att.UpgradeOpen()
                     Return att
                 End If
             Next

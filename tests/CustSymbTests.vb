@@ -148,7 +148,7 @@ Public Class CustSymbTests
         ' Template: none, one without the block (the drawing itself), one with it (imported, then cancelled).
         Dim cases = {
             ("", "0,0" & vbLf & "0" & vbLf & handle & vbLf, "No block-definition 'SYS_PUMP' found (in current dwg-file and also not in CBox-template)"),
-            (doc.Name, "0,0" & vbLf & "0" & vbLf & handle & vbLf, "No replacement block inserted."),
+            (doc.Name, "0,0" & vbLf & "0" & vbLf & handle & vbLf, "No block-definition 'SYS_PUMP' found (in current dwg-file and also not template file defined)´."),
             (templ, vbLf, "No replacement block inserted."),
             (templ, "0,0" & vbLf & "0" & vbLf & vbLf, "No objects selected for block-replacement.")}
         For Each c In cases

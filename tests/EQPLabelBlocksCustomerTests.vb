@@ -18,7 +18,7 @@ Public Class EQPLabelBlocksCustomerTests
     End Function
 
     ''' <summary>Frames (0,0)-(420,297) and (500,0)-(920,297); labels 40x20, headers 30x20, values 20x20;
-    ''' equipment P-1, P-2, V-1 (and M-1, in no sheet but SYSARO_MOTOR) in the first frame, P-3 in the second.</summary>
+    ''' equipment P-1, P-2, V-1 (and M-1, in no sheet but SYSARO_MOTOR) in the first frame, p-3 (P-3 in the sheet) in the second.</summary>
     Private Shared Function Drawing() As Document
         Dim d As New TestDrawing()
         d.Block("FRAME", {New Double() {0, 0, 420, 297}})
@@ -30,7 +30,7 @@ Public Class EQPLabelBlocksCustomerTests
         Next
         d.Insert("FRAME", 0, 0, "BORDER")
         d.Insert("FRAME", 500, 0, "BORDER")
-        For Each e As String In {"P-1,100", "P-2,200", "V-1,300", "P-3,600", "M-1,300"}
+        For Each e As String In {"P-1,100", "P-2,200", "V-1,300", "p-3,600", "M-1,300"}
             d.Insert("SYSARO_EQP", CDbl(e.Split(","c)(1)), 100, "0", {"SYSARO_ITEM_NO=" & e.Split(","c)(0), "SYSARO_KEY=K", "SYSARO_BLNAME=B"})
         Next
         Return d.Open()
@@ -143,6 +143,25 @@ Public Class EQPLabelBlocksCustomerTests
         Assert.Equal("20,232", At(doc, "SYSARO_VALVE_HEADER"))
         Assert.Equal("50,232", At(doc, "SYSARO_VALVE_VALUES"))
         Assert.Equal("V-1", TestDrawing.Att(TestDrawing.Refs(doc, "SYSARO_VALVE_VALUES")(0), "ITEM_NO"))
+    End Sub
+
+    <Fact>
+    Public Sub Layout1RowsStepByTheTallestLabelOfTheRowAbove()
+        Dim d As New TestDrawing()
+        d.Block("FRAME", {New Double() {0, 0, 420, 297}})
+        d.Block("SYSARO_EQP", {New Double() {0, 0, 5, 5}}, {"SYSARO_ITEM_NO", "SYSARO_KEY", "SYSARO_BLNAME"})
+        d.Block("SYSARO_PUMP", {New Double() {0, 0, 40, -20}}, {"ITEM_NO"})
+        d.Block("SYSARO_TANK", {New Double() {0, 0, 40, -40}}, {"ITEM_NO"})
+        d.Insert("FRAME", 0, 0, "BORDER")
+        For Each e As String In {"P-1", "P-2", "T-1", "T-2"}
+            d.Insert("SYSARO_EQP", 100, 100, "0", {"SYSARO_ITEM_NO=" & e, "SYSARO_KEY=K", "SYSARO_BLNAME=B"})
+        Next
+        Dim doc As Document = d.Open()
+        Dim xlsx As String = TestDrawing.Xlsx("rows.xlsx", TestDrawing.Sheet("SYSARO_PUMP", R("ITEM_NO"), R(), R(), R("P-1"), R("P-2")), TestDrawing.Sheet("SYSARO_TANK", R("ITEM_NO"), R(), R(), R("T-1"), R("T-2")))
+        ' Limit 80: one label a row. T-1 leaves P-2's row (20 high); T-2 leaves T-1's (40 high).
+        Assert.True(Run(doc, xlsx, fromRight:=340), TestDrawing.Messages())
+        Assert.Equal("20,292;20,262", At(doc, "SYSARO_PUMP"))
+        Assert.Equal("20,232;20,182", At(doc, "SYSARO_TANK"))
     End Sub
 
     <Fact>

@@ -65,7 +65,7 @@ Public Class EQPLabelBlocksTests
         Dim d As TestDrawing = NewDrawing()
         Eqp(d, 300, 300, "P-102", "SYSARO_PUMPS")
         Eqp(d, 200, 300, "P-101", "SYSARO_PUMPS")
-        Eqp(d, 400, 100, "T-1", "SYSARO_TANKS")
+        Eqp(d, 400, 100, "t-1", "SYSARO_TANKS")
         d.Insert("SYSARO_EQPDetails1", 500, 500, "0", {P & "DATA1=old"})
         Dim doc As Document = d.Open()
         Dim xlsx As String = TestDrawing.Xlsx("e2e.xlsx",
@@ -111,6 +111,12 @@ Public Class EQPLabelBlocksTests
             "1 130,589 W=40 H=31.5 HEADER_LEFT=ITEM NO@-5/DATA1=NAME@-15/DATA2=NAME DE@-20.5/DATA3=FLOW@-26",
             "1 170,589 W=40 H=31.5 HEADER_CENTER=P-1@-10/DATA1=Pump@-15/DATA2=Pumpe@-20.5/DATA3=40 m3/h@-26",
             "2 60,589 W=60 H=35.5 HEADER_CENTER=E-1@-10/DATA1=Exchanger@-15/DATA2=Waermetauscher@-20/DATA3=BEM@-25/HEADERSUBA=SHELL SIDE@-30/HEADERSUBB=TUBE SIDE@-30/DATAA3=120 @-40/DATAB3=80 @-40/DATAA6=10 @-45.5/DATAB7=6 @-45.5"), Labels(doc))
+        ' Without the side row the pair has no sub-headers, and neither side's first value is written.
+        Dim noSide As String = TestDrawing.Xlsx("noside.xlsx", TestDrawing.Sheet("SYSARO_HEX", {"ITEM NO", "NAME", "TYPE", "TEMP", "TEMP"}, {Nothing, Nothing, Nothing, "C", "F"}, {}, {"E-1", "Exchanger", "BEM", "120", "176"}))
+        Assert.True(Run(doc, noSide), TestDrawing.Messages())
+        Assert.Equal(String.Join(vbLf,
+            "1 20,589 W=40 H=36.5 HEADER_LEFT=ITEM NO@-5/DATA1=NAME@-15/DATA2=TYPE@-20.5/DATA3=TEMP@-31.5",
+            "2 60,589 W=60 H=30 HEADER_CENTER=E-1@-10/DATA1=Exchanger@-15/DATA2=BEM@-20"), Labels(doc))
     End Sub
 
     <Fact>
@@ -131,6 +137,9 @@ Public Class EQPLabelBlocksTests
             "1 60,558.5 W=40 H=25.5 HEADER_CENTER=P-2@-10/DATA1=Pump@-15/DATA2=25 m3/h@-20.5",
             "1 20,558.5 W=40 H=25.5 HEADER_LEFT=ITEM NO@-5/DATA1=NAME@-15/DATA2=FLOW@-20.5",
             "1 100,558.5 W=40 H=25.5 HEADER_CENTER=P-3@-10/DATA1=Pump@-15/DATA2=12 m3/h@-20.5"), Labels(doc))
+        ' Each of P-1, P-2 and P-3 wraps: every new row starts below the header copy (20.5 high) of the row above.
+        Assert.True(Run(doc, xlsx, Sub(m) m.EQPLabelBlocks_DistFromRight = 750), TestDrawing.Messages())
+        Assert.Equal("589;558.5;558.5;528;528;497.5;497.5", String.Join(";", TestDrawing.Refs(doc, "SYSARO_EQPDetails1").Select(Function(b) b.Position.Y)))
     End Sub
 
     <Fact>
