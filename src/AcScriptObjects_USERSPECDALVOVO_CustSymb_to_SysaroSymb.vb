@@ -298,9 +298,8 @@ Imports TORTERIO.TORTERIOTools
                         Else
                             'check in template!
                             If Not String.IsNullOrEmpty(pSourceDwgName) Then
-                                ' A result of "0" means the template does not contain the block
-                                ' name.
-                                If Not TemplateDrawingInfo.findBlockNameInTemplate(pSourceDwgName, pSourceBlName).ToString = "0" Then
+                                ' A result of 0 means the template does not contain the block name.
+                                If TemplateDrawingInfo.findBlockNameInTemplate(pSourceDwgName, pSourceBlName) <> 0 Then
                                     ' The import returns an invalid or erased id when it fails,
                                     ' and that ends the run with a message.
                                     Dim impBlock As ObjectId = importSymbTableFromDWG(pSourceBlName, pSourceDwgName, "BlockTableID", AcadDoc.Database, Tr)
@@ -461,8 +460,7 @@ Imports TORTERIO.TORTERIOTools
                         Else
                             ' BlRefLaId is still Null on this path, so the first valid entity
                             ' decides the layer.
-                            For Each CollItem As Object In SelCollIds
-                                Dim ItId As ObjectId = CType(CollItem, ObjectId)
+                            For Each ItId As ObjectId In SelCollIds
                                 If ItId.IsValid AndAlso Not ItId.IsErased Then
                                     Dim ent As Entity = CType(Tr.GetObject(ItId, OpenMode.ForWrite), Entity)
                                     ' Only the first valid entity sets the layer; later ones are

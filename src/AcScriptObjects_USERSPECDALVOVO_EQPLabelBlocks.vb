@@ -376,8 +376,7 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocks
                                 ' each block is labelled once.
                                 For Each borderBlItem As myBorderBlockItem In dBorderBlRefColl
                                     'Are eqpblockrefs of this border?
-                                    Dim dBlRefPosition As Point3d = myBlRef.Position
-                                    If borderBlItem.isPointInExtents(dBlRefPosition) Then
+                                    If borderBlItem.isPointInExtents(myBlRef.Position) Then
                                         borderBlItem.addEquipmentBlRef(myEqpItem)
                                         objCountEqpMatch += 1
                                         Exit For
@@ -835,7 +834,7 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocks
                             Dim dPos_Detail As Point3d = New Point3d(dLblBl_Pos_X, dLblBl_Pos_Y, 0)
                             ' The column count found by the group header decides between the 1-
                             ' and 2-column block definitions.
-                            Dim dBlockName As String = IIf(dNumberColumn = 1, myBaseProperties.EQPLabelBlock_BlockName1, myBaseProperties.EQPLabelBlock_BlockName2).ToString
+                            Dim dBlockName As String = If(dNumberColumn = 1, myBaseProperties.EQPLabelBlock_BlockName1, myBaseProperties.EQPLabelBlock_BlockName2)
                             Dim dBlObjId2 As ObjectId = BlockRecTableID(TrAct, pBorderBlRef.Database, dBlockName, False)
                             If dBlObjId2.IsValid AndAlso Not dBlObjId2.IsErased Then
                                 'Block Found...
@@ -995,12 +994,12 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocks
                                     ' column name. Without it, neither the sub-header nor the A3
                                     ' value is written.
                                     If dTempAr.GetUpperBound(0) >= 2 Then
-                                        BlockRefSetAttValue(TrAct, BlRef.AttributeCollection, cEQPLabelBlock_AttDetailValueHeaderSubA, dTempAr(2).ToString, False, False)
+                                        BlockRefSetAttValue(TrAct, BlRef.AttributeCollection, cEQPLabelBlock_AttDetailValueHeaderSubA, dTempAr(2), False, False)
                                         BlockRefSetAttValue(TrAct, BlRef.AttributeCollection, cEQPLabelBlock_AttDetailValueA3, dAttrRefValue, False, False)
                                     End If
                                 ElseIf (colI = 4 AndAlso Not MultiLingual) OrElse (colI = 5 AndAlso MultiLingual) Then
                                     If dTempAr.GetUpperBound(0) >= 2 Then
-                                        BlockRefSetAttValue(TrAct, BlRef.AttributeCollection, cEQPLabelBlock_AttDetailValueHeaderSubB, dTempAr(2).ToString, False, False)
+                                        BlockRefSetAttValue(TrAct, BlRef.AttributeCollection, cEQPLabelBlock_AttDetailValueHeaderSubB, dTempAr(2), False, False)
                                         BlockRefSetAttValue(TrAct, BlRef.AttributeCollection, cEQPLabelBlock_AttDetailValueB3, dAttrRefValue, False, False)
                                     End If
                                     dTab = 1

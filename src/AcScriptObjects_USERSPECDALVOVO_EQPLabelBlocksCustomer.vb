@@ -427,8 +427,6 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocksCustomer
             Dim EQPLabelSequence_PosY As Double
             Dim EQPLabelSequence_PosX_NextStart As Double
             Dim EQPLabelSequence_PosY_NextStart As Double
-            Dim FirstGroupItemCopiedTo_PosX As Double
-            Dim FirstGroupItemCopiedTo_PosY As Double
             Dim EQPLabelLineHeight As Double
             Dim PrevGroupname As String
             Dim EQPLabelLine As String
@@ -518,7 +516,7 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocksCustomer
                                 ' DistFromRight of 185, the limit is 656. A label ending at 670
                                 ' moves down by the row height plus DistBetweenLinesY, for example
                                 ' 10 + 10 = 20.
-                                If BlRefExtents.MaxPoint.X > (CDbl(Me.pBorderExtents.MaxPoint.X) - myBaseProperties.EQPLabelBlocks_DistFromRight) Then
+                                If BlRefExtents.MaxPoint.X > (Me.pBorderExtents.MaxPoint.X - myBaseProperties.EQPLabelBlocks_DistFromRight) Then
                                     EQPLabelSequence_PosX_NextStart = EQPLabelSequence_PosX
                                     EQPLabelSequence_PosY_NextStart -= EQPLabelLineHeight + myBaseProperties.pEQPLabelBlocks_DistBetweenLinesY
 
@@ -528,13 +526,13 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocksCustomer
                                 End If
                                 ' This tracks the tallest label in the current row, after a
                                 ' possible wrap, and is used as the row height on the next wrap.
-                                If EQPLabelLineHeight < (CDbl(BlRefExtents.MaxPoint.Y) - CDbl(BlRefExtents.MinPoint.Y)) Then
-                                    EQPLabelLineHeight = CDbl(BlRefExtents.MaxPoint.Y) - CDbl(BlRefExtents.MinPoint.Y)
+                                If EQPLabelLineHeight < (BlRefExtents.MaxPoint.Y - BlRefExtents.MinPoint.Y) Then
+                                    EQPLabelLineHeight = BlRefExtents.MaxPoint.Y - BlRefExtents.MinPoint.Y
                                 End If
                                 ' The extents are from before a possible move. Only the width is
                                 ' used, so the next label starts right after this one in either
                                 ' row.
-                                EQPLabelSequence_PosX_NextStart += (CDbl(BlRefExtents.MaxPoint.X) - CDbl(BlRefExtents.MinPoint.X))
+                                EQPLabelSequence_PosX_NextStart += (BlRefExtents.MaxPoint.X - BlRefExtents.MinPoint.X)
                             End If
                         Next
                     Next
@@ -588,8 +586,6 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocksCustomer
             Dim EQPLabelSequence_PosY As Double
             Dim EQPLabelSequence_PosX_NextStart As Double
             Dim EQPLabelSequence_PosY_NextStart As Double
-            Dim FirstGroupItemCopiedTo_PosX As Double
-            Dim FirstGroupItemCopiedTo_PosY As Double
             Dim EQPLabelLineHeight As Double
             Dim PrevGroupname As String
             Dim EQPLabelLine As String
@@ -695,9 +691,9 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocksCustomer
                                         InsPoint = New Point3d(EQPLabelSequence_PosX_NextStart, EQPLabelSequence_PosY_NextStart, 0)
 
 
-                                        If CDbl(BlRefExtents.MaxPoint.Y) - CDbl(BlRefExtents.MinPoint.Y) > PrevEQPLabelLineHeight Then PrevEQPLabelLineHeight = CDbl(BlRefExtents.MaxPoint.Y) - CDbl(BlRefExtents.MinPoint.Y) 'update max-line-height
+                                        If BlRefExtents.MaxPoint.Y - BlRefExtents.MinPoint.Y > PrevEQPLabelLineHeight Then PrevEQPLabelLineHeight = BlRefExtents.MaxPoint.Y - BlRefExtents.MinPoint.Y 'update max-line-height
                                         'new row needed?
-                                        If EQPLabelSequence_PosX_NextStart > (CDbl(Me.pBorderExtents.MaxPoint.X) - myBaseProperties.EQPLabelBlocks_DistFromRight) Then
+                                        If EQPLabelSequence_PosX_NextStart > (Me.pBorderExtents.MaxPoint.X - myBaseProperties.EQPLabelBlocks_DistFromRight) Then
 
                                             ' The block that crossed the limit leaves this row, so
                                             ' it is taken off the count. If it was the only value
@@ -736,7 +732,7 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocksCustomer
                                             BlockRefMove(TrAct, BlRefIns, InsPoint)
                                             ' BlRefExtents were taken before the move. Only the
                                             ' width is used here, and a move does not change it.
-                                            EQPLabelSequence_PosX_NextStart += (CDbl(BlRefExtents.MaxPoint.X) - CDbl(BlRefExtents.MinPoint.X))
+                                            EQPLabelSequence_PosX_NextStart += (BlRefExtents.MaxPoint.X - BlRefExtents.MinPoint.X)
                                             InsPoint = New Point3d(EQPLabelSequence_PosX_NextStart, EQPLabelSequence_PosY_NextStart, 0)
 
                                             EQPLabelBlocksPerLine += 1 'so we know how much blocks of this line inserted
@@ -784,7 +780,7 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocksCustomer
                     BlRefExtents = BlRefIns.GeometricExtents
 
                     RetNextX = BlRefExtents.MaxPoint.X
-                    RetHeight = CDbl(BlRefExtents.MaxPoint.Y) - CDbl(BlRefExtents.MinPoint.Y)
+                    RetHeight = BlRefExtents.MaxPoint.Y - BlRefExtents.MinPoint.Y
 
                     Return BlRefIns.ObjectId
                 Else

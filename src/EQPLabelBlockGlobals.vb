@@ -65,7 +65,7 @@ Friend Class EQPLabelBlockGlobals
     ' An unusable path throws and leaves the FileInfo as Nothing. The dialog then starts in the
     ' drawing's folder instead.
     Try
-      myCurrentPOExlsx = My.Computer.FileSystem.GetFileInfo(CurrentFileName.ToString().Trim())
+      myCurrentPOExlsx = My.Computer.FileSystem.GetFileInfo(CurrentFileName.Trim())
     Catch ex As Exception
     End Try
     If myCurrentPOExlsx Is Nothing Then
@@ -119,7 +119,7 @@ Friend Class EQPLabelBlockGlobals
         If Not pBorderBlRef Is Nothing Then
           ' Example: a handle value of 255 gives "FF". Without a block reference the result is
           ' empty.
-          ret = Hex(CType(pBorderBlRef, Autodesk.AutoCAD.DatabaseServices.DBObject).Handle.Value)
+          ret = Hex(pBorderBlRef.Handle.Value)
         End If
         Return ret
       End Get
