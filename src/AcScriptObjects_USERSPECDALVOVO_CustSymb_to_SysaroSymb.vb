@@ -401,7 +401,7 @@ Imports TORTERIO.TORTERIOTools
                         ' A single picked block reference is exploded so its parts and attribute
                         ' definitions can be taken over. Any other selection, including several
                         ' references, is copied entity by entity.
-                        If (SelCollIds.Count = 1) AndAlso SelCollIds(0).ObjectClass.DxfName = "INSERT" Then
+                        If (SelCollIds.Count = 1) AndAlso SelCollIds(0).ObjectClass.DxfName = CBoxConstants.DXFTYPE_INSERT Then
                             Dim SelObj_As_blRef As BlockReference = Tr.GetObject(SelCollIds.Item(0), OpenMode.ForWrite)
                             '>> Insert geometry from customersymbol, exploded
                             Try

@@ -80,7 +80,7 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocks
     End Property
     Public Overrides ReadOnly Property AcScriptItemDescription() As String
         Get
-            Return AcScriptItemGroupName & ": " & Chr(13) & Chr(10) & _
+            Return AcScriptItemGroupName & ": " & vbNewLine & _
                                         "EQPLabelBlocks: Creation of Label-Blocks for Equipment."
         End Get
     End Property
@@ -295,7 +295,7 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocks
 
             For Each objId As ObjectId In dModSp_BLTblRec
                 objCountAll += 1
-                If objId.IsValid AndAlso Not objId.IsErased AndAlso objId.ObjectClass.DxfName = "INSERT" Then
+                If objId.IsValid AndAlso Not objId.IsErased AndAlso objId.ObjectClass.DxfName = CBoxToolsCAD.CBoxConstants.DXFTYPE_INSERT Then
                     objCountMatch += 1
                     Dim BlRefCurrent As BlockReference = CType(TrAct.GetObject(objId, OpenMode.ForRead), BlockReference)
                     If Not BlRefCurrent.IsAProxy Then
@@ -342,7 +342,7 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocks
                 '#Erase existing EQP-Label-Blocks again in Modelspace!
                 For Each ObjId As ObjectId In dModSp_BLTblRec
                     objCountAll += 1
-                    If ObjId.IsValid AndAlso Not ObjId.IsErased AndAlso ObjId.ObjectClass.DxfName = "INSERT" Then
+                    If ObjId.IsValid AndAlso Not ObjId.IsErased AndAlso ObjId.ObjectClass.DxfName = CBoxToolsCAD.CBoxConstants.DXFTYPE_INSERT Then
                         objCountMatch += 1
                         'Check if direct or via dynamic block reference and get the effective block name 
                         Dim actBlRef As BlockReference = TryCast(TrAct.GetObject(ObjId, OpenMode.ForRead), BlockReference)
@@ -363,7 +363,7 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocks
 
                 Dim objCountEqpMatch As Integer = 0
                 For Each OBJId As ObjectId In dModSp_BLTblRec
-                    If OBJId.ObjectClass.DxfName = "INSERT" Then
+                    If OBJId.ObjectClass.DxfName = CBoxToolsCAD.CBoxConstants.DXFTYPE_INSERT Then
                         Dim myBlRef As BlockReference = DirectCast(TrAct.GetObject(OBJId, OpenMode.ForRead), BlockReference)
                         Debug.Print(myBlRef.Name & ": " & Hex(myBlRef.Handle.Value))
                         ' Nothing or an item without XLSXRow means the block has no row in the
@@ -551,7 +551,7 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocks
 
     <System.ComponentModel.Browsable(True), _
      System.ComponentModel.DisplayName("Distance last Block: from RIGHT"), _
-     System.ComponentModel.Description("Minimal Distance between last block and the right margin of the Drawing-Border." & Chr(13) & Chr(10) & "Otherwise a new line of label blocks will be started."), _
+     System.ComponentModel.Description("Minimal Distance between last block and the right margin of the Drawing-Border." & vbNewLine & "Otherwise a new line of label blocks will be started."), _
      System.ComponentModel.Category("Function-Details"), _
      System.ComponentModel.DefaultValue(185.0)>
     Public Property EQPLabelBlocks_DistFromRight() As Double
@@ -564,7 +564,7 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocks
     End Property
     <System.ComponentModel.Browsable(True), _
      System.ComponentModel.DisplayName("Distance between Groups (horizontal)"), _
-     System.ComponentModel.Description("Distance between the label-blocks from one group to the other." & Chr(13) & Chr(10) & "Otherwise a new line of label blocks will be started."), _
+     System.ComponentModel.Description("Distance between the label-blocks from one group to the other." & vbNewLine & "Otherwise a new line of label blocks will be started."), _
      System.ComponentModel.Category("Function-Details"), _
      System.ComponentModel.DefaultValue(10.0)>
     Public Property EQPLabelBlocks_DistBetweenGroupsX() As Double
@@ -591,7 +591,7 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocks
 
     <System.ComponentModel.Browsable(True), _
      System.ComponentModel.DisplayName("XLSXFile: FileName Equiment-Details"), _
-     System.ComponentModel.Description("Name of an Excel file that hold the equipment details." & Chr(13) & Chr(10) & "If file is not specified it will be requested during the function execution."), _
+     System.ComponentModel.Description("Name of an Excel file that hold the equipment details." & vbNewLine & "If file is not specified it will be requested during the function execution."), _
      System.ComponentModel.Category("Function-Details"), _
      System.ComponentModel.Editor(GetType(EQPLabelBlockGlobals.Filtered_OpenFileNameEditor), GetType(System.Drawing.Design.UITypeEditor))> _
     Public Property TemplateFullName() As String
@@ -691,7 +691,7 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocks
     'ADD NEW FEATURES IN PARAGRAPH ABOVE
     <System.ComponentModel.Browsable(True), _
     System.ComponentModel.DisplayName("Include XRef's"), _
-    System.ComponentModel.Description("In case XRef's exist in modelspace they will be scanned and updated too." & Chr(13) & Chr(10) & "Wenn XRef's im Modellbereich vorhanden sind, dann mit durchsuchen und aktualisieren."), _
+    System.ComponentModel.Description("In case XRef's exist in modelspace they will be scanned and updated too." & vbNewLine & "Wenn XRef's im Modellbereich vorhanden sind, dann mit durchsuchen und aktualisieren."), _
     System.ComponentModel.Category("Function-Details"), _
     System.ComponentModel.DefaultValue(False)>
     Public Property IncludeXRef() As Boolean

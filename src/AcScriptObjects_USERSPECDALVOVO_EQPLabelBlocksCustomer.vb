@@ -389,11 +389,11 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocksCustomer
         Inherits myBorderBlockItemBase
 
         ''' <summary>
-        ''' These suffixes must match the block definitions in the drawing and the suffixes stripped
+        ''' These suffixes must match the block definitions in the drawing. They are also stripped
         ''' when old labels are erased.
         ''' </summary>
-        Private Const EquipmentDetailBlocks2_BlockSuffixHeader As String = "_HEADER"
-        Private Const EquipmentDetailBlocks2_BlockSuffixValues As String = "_VALUES"
+        Friend Const EquipmentDetailBlocks2_BlockSuffixHeader As String = "_HEADER"
+        Friend Const EquipmentDetailBlocks2_BlockSuffixValues As String = "_VALUES"
 
         Public Sub New(ByRef BlRef As BlockReference)
             MyBase.New(BlRef)
@@ -975,12 +975,8 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocksCustomer
                                 Dim BlRefIns As BlockReference = TryCast(TrAct.GetObject(ObjID, OpenMode.ForRead), BlockReference)
                                 If Not BlRefIns Is Nothing Then
                                     Dim BlockName As String = getBlockName(TrAct, BlRefIns, BlRefIns.IsDynamicBlock).ToUpper
-                                    ' The suffixes checked here must stay equal to
-                                    ' EquipmentDetailBlocks2_BlockSuffixHeader and
-                                    ' _BlockSuffixValues, or labels from the second layout would
-                                    ' survive a rerun.
-                                    If BlockName.EndsWith("_HEADER") Then BlockName = Left(BlockName, BlockName.Length - "_HEADER".Length)
-                                    If BlockName.EndsWith("_VALUES") Then BlockName = Left(BlockName, BlockName.Length - "_VALUES".Length)
+                                    If BlockName.EndsWith(myBorderBlockItem.EquipmentDetailBlocks2_BlockSuffixHeader) Then BlockName = Left(BlockName, BlockName.Length - myBorderBlockItem.EquipmentDetailBlocks2_BlockSuffixHeader.Length)
+                                    If BlockName.EndsWith(myBorderBlockItem.EquipmentDetailBlocks2_BlockSuffixValues) Then BlockName = Left(BlockName, BlockName.Length - myBorderBlockItem.EquipmentDetailBlocks2_BlockSuffixValues.Length)
                                     ' Every block insert anywhere in model space whose stripped
                                     ' name equals a loaded sheet name is erased, not only those
                                     ' inside borders. This is how earlier labels from both layouts

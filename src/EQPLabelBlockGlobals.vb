@@ -240,7 +240,7 @@ Friend Class EQPLabelBlockGlobals
           If BlockType = 1 Then
             'Static Block SYSARO
             AttRef_ITEMNR = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.BlockRefGetAttRef(TrAct, BlRef.AttributeCollection, "SYSARO_ITEM_NO")
-          ElseIf BlockType = 2 Then
+          ElseIf BlockType = DescriptionSource.XLSXSheet Then
             'Dynamic Block
             AttRef_ITEMNR = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.BlockRefGetAttRefLike(TrAct, BlRef.AttributeCollection, "*ITEM_NO")
           End If
@@ -254,7 +254,7 @@ Friend Class EQPLabelBlockGlobals
               If Not tmp_EquipmentBlockItem Is Nothing AndAlso tmp_EquipmentBlockItem.pIsValid Then
                 ret = tmp_EquipmentBlockItem
               End If
-            ElseIf BlockType = 2 Then
+            ElseIf BlockType = DescriptionSource.XLSXSheet Then
               'Dynamic Block
               Dim tmp_EquipmentBlockItem As New EQPLabelBlockGlobals.myEquipmentBlockItem(BlRef, AttRef_ITEMNR.TextString, DS)
               If Not tmp_EquipmentBlockItem Is Nothing AndAlso tmp_EquipmentBlockItem.pIsValid Then
