@@ -288,12 +288,12 @@ Imports TORTERIO.TORTERIOTools
                     'get transaction
                     Tr = AcadDoc.Database.TransactionManager.StartTransaction
                     '>> get source block definition
-                    Dim CustBlId As ObjectId = ObjectId.Null
+                    Dim SourceBlDefId As ObjectId = ObjectId.Null
                     If (doit) Then
                         ' The current drawing is searched first. The template file is consulted
                         ' only when the block is missing or erased there.
-                        CustBlId = getBlockDefByBlockName(pSourceBlName, True, False, AcadDoc.Database, Tr)
-                        If CustBlId.IsValid AndAlso Not (CustBlId.IsErased) Then
+                        SourceBlDefId = getBlockDefByBlockName(pSourceBlName, True, False, AcadDoc.Database, Tr)
+                        If SourceBlDefId.IsValid AndAlso Not (SourceBlDefId.IsErased) Then
                             doit = True
                         Else
                             'check in template!
@@ -304,7 +304,7 @@ Imports TORTERIO.TORTERIOTools
                                     ' and that ends the run with a message.
                                     Dim impBlock As ObjectId = importSymbTableFromDWG(pSourceBlName, pSourceDwgName, "BlockTableID", AcadDoc.Database, Tr)
                                     If impBlock.IsValid AndAlso Not impBlock.IsErased Then
-                                        CustBlId = impBlock
+                                        SourceBlDefId = impBlock
                                         doit = True
                                     Else
                                         doit = False
@@ -334,7 +334,7 @@ Imports TORTERIO.TORTERIOTools
                     End If
                     Dim BlRefNew As ObjectId = ObjectId.Null
                     If (doit) Then
-                        BlRefNew = TORTERIOAcadConn.TORTERIOAcadTools_BlockTools.insertBlockJig(AcadDoc.Editor, Tr, CustBlId, 0, True, _
+                        BlRefNew = TORTERIOAcadConn.TORTERIOAcadTools_BlockTools.insertBlockJig(AcadDoc.Editor, Tr, SourceBlDefId, 0, True, _
                                                                                New Scale3d(1, 1, 1), False, AcadDoc.Database.Clayer, "Einfügepunkt: ", _
                                                                                "Drehung: ", "Skalierung: ", "", "")
                         ' Anything but a valid, live reference counts as no insertion and ends the
@@ -386,7 +386,7 @@ Imports TORTERIO.TORTERIOTools
                         ' This opens the shared block definition, not a copy. Every reference of
                         ' this block in the drawing shows the customer geometry once the
                         ' transaction commits, not just the reference placed above.
-                        Dim BlDefNewBlRef As BlockTableRecord = Tr.GetObject(CustBlId, OpenMode.ForWrite)
+                        Dim BlDefNewBlRef As BlockTableRecord = Tr.GetObject(SourceBlDefId, OpenMode.ForWrite)
                         '>> remove contents
                         For Each ItId As ObjectId In BlDefNewBlRef
                             ' Attribute definitions stay in place so the standard block keeps its

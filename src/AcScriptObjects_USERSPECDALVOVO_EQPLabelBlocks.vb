@@ -854,28 +854,28 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocks
                                     ' Cloning a block reference does not carry its attribute
                                     ' references. The copy is added to the database first, then
                                     ' each attribute is cloned and attached to it.
-                                    Dim dLayerDetailBlock As BlockReference = DirectCast(dLblBR_Ref.Clone, BlockReference)
+                                    Dim dHeaderBR_Copy As BlockReference = DirectCast(dLblBR_Ref.Clone, BlockReference)
                                     Dim dBTR2 As BlockTableRecord = TrAct.GetObject(dLblBR_Ref.OwnerId, OpenMode.ForRead)
-                                    dBTR2.AppendEntity(dLayerDetailBlock)
-                                    TrAct.AddNewlyCreatedDBObject(dLayerDetailBlock, True)
+                                    dBTR2.AppendEntity(dHeaderBR_Copy)
+                                    TrAct.AddNewlyCreatedDBObject(dHeaderBR_Copy, True)
 
                                     'Clone AttributeReferences
                                     For Each attId As ObjectId In dLblBR_Ref.AttributeCollection
                                         Dim attRefnew As AttributeReference = DirectCast(TrAct.GetObject(attId, OpenMode.ForRead).Clone, AttributeReference)
-                                        dLayerDetailBlock.AttributeCollection.AppendAttribute(attRefnew)
+                                        dHeaderBR_Copy.AttributeCollection.AppendAttribute(attRefnew)
                                         TrAct.AddNewlyCreatedDBObject(attRefnew, True)
                                     Next
 
                                     dLblBl_Pos_X = dLblBl_OrgnPos_X
                                     'Neue Y Position ermitteln
                                     dLblBl_Pos_Y = dLblBl_Pos_Y - dLblBl_LastHeight - myBaseProperties.EQPLabelBlocks_DistBetweenLinesY
-                                    If Not dLayerDetailBlock.IsWriteEnabled Then dLayerDetailBlock.UpgradeOpen()
-                                    BlockRefMove_noMatrix(TrAct, dLayerDetailBlock, New Point3d(dLblBl_Pos_X, dLblBl_Pos_Y, 0))
-                                    dLblBl_Pos_X = dLayerDetailBlock.GeometricExtents.MaxPoint.X
-                                    dLblBl_LastHeight = Math.Abs(dLayerDetailBlock.GeometricExtents.MaxPoint.Y - dLayerDetailBlock.GeometricExtents.MinPoint.Y)
+                                    If Not dHeaderBR_Copy.IsWriteEnabled Then dHeaderBR_Copy.UpgradeOpen()
+                                    BlockRefMove_noMatrix(TrAct, dHeaderBR_Copy, New Point3d(dLblBl_Pos_X, dLblBl_Pos_Y, 0))
+                                    dLblBl_Pos_X = dHeaderBR_Copy.GeometricExtents.MaxPoint.X
+                                    dLblBl_LastHeight = Math.Abs(dHeaderBR_Copy.GeometricExtents.MaxPoint.Y - dHeaderBR_Copy.GeometricExtents.MinPoint.Y)
                                     ' Later overflows in this group copy this copy, which already
                                     ' sits at the start of a row.
-                                    dLblBR_Ref = dLayerDetailBlock
+                                    dLblBR_Ref = dHeaderBR_Copy
 
                                     'Moving NEW Block to same position...
                                     If Not dDetailBR_Ref.IsWriteEnabled Then dDetailBR_Ref.UpgradeOpen()

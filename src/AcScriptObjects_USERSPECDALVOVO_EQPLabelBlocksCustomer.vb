@@ -429,7 +429,7 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocksCustomer
             Dim EQPLabelSequence_PosY_NextStart As Double
             Dim EQPLabelLineHeight As Double
             Dim PrevGroupname As String
-            Dim EQPLabelLine As String
+            Dim EQPLabelGroupName As String
 
             If Not Me.pEquipmentBlocksInBorder Is Nothing Then
                 If Me.pEquipmentBlocksInBorder.Count > 0 Then
@@ -469,12 +469,12 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocksCustomer
                     PrevGroupname = ""
 
                     'Place label blocks sorted by group
-                    For Each EQPLabelLine In EQPLabelGroupOrder
+                    For Each EQPLabelGroupName In EQPLabelGroupOrder
 
                         For Each myeqpl As myEquipmentBlockItem In SortedEQPLabelItems.Values
                             ' Only items whose Group equals the upper-cased sheet name are placed.
                             ' This loop scans all items once per group.
-                            If myeqpl.Group = EQPLabelLine.ToUpper Then
+                            If myeqpl.Group = EQPLabelGroupName.ToUpper Then
                                 ' PrevGroupname is empty only before the first label of this
                                 ' border. The first group gets no leading gap, and every later
                                 ' group change adds DistBetweenGroupsX.
@@ -490,14 +490,14 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocksCustomer
                                     'nothing to add here
                                 End If
                                 Dim InsPoint As Point3d = New Point3d(EQPLabelSequence_PosX_NextStart, EQPLabelSequence_PosY_NextStart, 0)
-                                Dim BlockName_Prefix As String = myeqpl.Group
+                                Dim LabelBlockName As String = myeqpl.Group
                                 Dim BlRefIns As BlockReference = Nothing
                                 Dim BlRefExtents As Extents3d = New Extents3d
                                 ' A block definition named exactly like the sheet must already
                                 ' exist in the drawing. Otherwise the item is reported and gets no
                                 ' label.
-                                If Not getBlockDef(TrAct, Me.pBorderBlRef.Database, BlockName_Prefix, OpenMode.ForRead) Is Nothing Then
-                                    Dim BlRefIDIns As ObjectId = BlockRefInsert(TrAct, EQPBlocks, BlockName_Prefix, InsPoint, EQPLABELBL_LayerID, EQPLABELBL_Scale3d, EQPLABELBL_Rotation, True, CBoxToolsCAD.CBoxConstants.ACADMSG_STOP)
+                                If Not getBlockDef(TrAct, Me.pBorderBlRef.Database, LabelBlockName, OpenMode.ForRead) Is Nothing Then
+                                    Dim BlRefIDIns As ObjectId = BlockRefInsert(TrAct, EQPBlocks, LabelBlockName, InsPoint, EQPLABELBL_LayerID, EQPLABELBL_Scale3d, EQPLABELBL_Rotation, True, CBoxToolsCAD.CBoxConstants.ACADMSG_STOP)
                                     If BlRefIDIns.IsValid Then
                                         BlRefIns = TrAct.GetObject(BlRefIDIns, OpenMode.ForRead)
                                         BlRefExtents = BlRefIns.GeometricExtents
@@ -505,10 +505,10 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocksCustomer
                                         updateBlockFromTableColumns(TrAct, BlRefIns, myeqpl.XLSXRow)
 
                                     Else
-                                        MessageAdd2("Error inserting Block (Name '" & BlockName_Prefix & "') / Fehler beim Einfügen des Blocks.", Nothing, CBoxToolsCAD.CBoxConstants.ACADMSG_WARNING, False, Nothing)
+                                        MessageAdd2("Error inserting Block (Name '" & LabelBlockName & "') / Fehler beim Einfügen des Blocks.", Nothing, CBoxToolsCAD.CBoxConstants.ACADMSG_WARNING, False, Nothing)
                                     End If
                                 Else
-                                    MessageAdd2("Blockname '" & BlockName_Prefix & "' for Group: '" & myeqpl.Group & "' not found." & vbNewLine & "Blockname '" & BlockName_Prefix & "' für Gruppe '" & myeqpl.Group & "' nicht gefunden.", Nothing, CBoxToolsCAD.CBoxConstants.ACADMSG_WARNING, False, Nothing)
+                                    MessageAdd2("Blockname '" & LabelBlockName & "' for Group: '" & myeqpl.Group & "' not found." & vbNewLine & "Blockname '" & LabelBlockName & "' für Gruppe '" & myeqpl.Group & "' nicht gefunden.", Nothing, CBoxToolsCAD.CBoxConstants.ACADMSG_WARNING, False, Nothing)
                                 End If
                                 ' The wrap is checked after insertion. A label whose right edge
                                 ' passes the border's right edge minus DistFromRight is moved to
@@ -588,7 +588,7 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocksCustomer
             Dim EQPLabelSequence_PosY_NextStart As Double
             Dim EQPLabelLineHeight As Double
             Dim PrevGroupname As String
-            Dim EQPLabelLine As String
+            Dim EQPLabelGroupName As String
             Dim BlockRefIDHeader As ObjectId
 
             ' This is a running maximum that is never reset inside this method. Each row step uses
@@ -631,12 +631,12 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocksCustomer
                     PrevGroupname = ""
 
                     'Place label blocks sorted by group
-                    For Each EQPLabelLine In EQPLabelGroupOrder
+                    For Each EQPLabelGroupName In EQPLabelGroupOrder
 
                         ' This is reset for every group, so each group gets its own header.
                         Dim BlHeaderWasInserted As Boolean = False
                         For Each myeqpl As myEquipmentBlockItem In SortedEQPLabelItems.Values
-                            If myeqpl.Group = EQPLabelLine.ToUpper Then
+                            If myeqpl.Group = EQPLabelGroupName.ToUpper Then
                                 If PrevGroupname = "" Then
                                     'ignore for first group
                                     EQPLabelSequence_PosX_NextStart = EQPLabelSequence_PosX
@@ -656,8 +656,8 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocksCustomer
                                 ' group. The call advances EQPLabelSequence_PosX_NextStart to the
                                 ' header's right edge.
                                 If Not BlHeaderWasInserted Then
-                                    Dim EQPLabelLineHeightDmy As Double = 0
-                                    BlockRefIDHeader = createEquipmentDetailBlocks2_HEADER(TrAct, EQPBlocks, myeqpl.Group, EQPLABELBL_LayerID, EQPLabelSequence_PosX_NextStart, EQPLabelSequence_PosY_NextStart, EQPLabelLineHeightDmy, EQPLABELBL_Scale3d)
+                                    Dim EQPLabelHeaderHeight As Double = 0
+                                    BlockRefIDHeader = createEquipmentDetailBlocks2_HEADER(TrAct, EQPBlocks, myeqpl.Group, EQPLABELBL_LayerID, EQPLabelSequence_PosX_NextStart, EQPLabelSequence_PosY_NextStart, EQPLabelHeaderHeight, EQPLABELBL_Scale3d)
                                     InsPoint = New Point3d(EQPLabelSequence_PosX_NextStart, EQPLabelSequence_PosY_NextStart, 0)
                                     BlHeaderWasInserted = True
 
@@ -665,16 +665,16 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocksCustomer
                                     ' header. It is used to decide whether a header would be left
                                     ' alone when a row wraps.
                                     EQPLabelBlocksPerLine = 0
-                                    If EQPLabelLineHeightDmy > PrevEQPLabelLineHeight Then PrevEQPLabelLineHeight = EQPLabelLineHeightDmy 'update max-line-height
+                                    If EQPLabelHeaderHeight > PrevEQPLabelLineHeight Then PrevEQPLabelLineHeight = EQPLabelHeaderHeight 'update max-line-height
                                 End If
 
                                 ' Value blocks are named sheet name + "_VALUES". Header blocks are
                                 ' named sheet name + "_HEADER".
-                                Dim BlockName_Prefix As String = myeqpl.Group & EquipmentDetailBlocks2_BlockSuffixValues
+                                Dim LabelBlockName As String = myeqpl.Group & EquipmentDetailBlocks2_BlockSuffixValues
                                 Dim BlRefIns As BlockReference = Nothing
                                 Dim BlRefExtents As Extents3d = New Extents3d
-                                If Not getBlockDef(TrAct, Me.pBorderBlRef.Database, BlockName_Prefix, OpenMode.ForRead) Is Nothing Then
-                                    Dim BlRefIDIns As ObjectId = BlockRefInsert(TrAct, EQPBlocks, BlockName_Prefix, InsPoint, EQPLABELBL_LayerID, EQPLABELBL_Scale3d, EQPLABELBL_Rotation, True, CBoxToolsCAD.CBoxConstants.ACADMSG_STOP)
+                                If Not getBlockDef(TrAct, Me.pBorderBlRef.Database, LabelBlockName, OpenMode.ForRead) Is Nothing Then
+                                    Dim BlRefIDIns As ObjectId = BlockRefInsert(TrAct, EQPBlocks, LabelBlockName, InsPoint, EQPLABELBL_LayerID, EQPLABELBL_Scale3d, EQPLABELBL_Rotation, True, CBoxToolsCAD.CBoxConstants.ACADMSG_STOP)
                                     If BlRefIDIns.IsValid Then
                                         BlRefIns = TrAct.GetObject(BlRefIDIns, OpenMode.ForRead)
                                         EQPLabelBlocksPerLine += 1 'how much blocks of this line inserted?
@@ -711,7 +711,7 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocksCustomer
                                             EQPLabelSequence_PosY_NextStart -= PrevEQPLabelLineHeight + myBaseProperties.EQPLabelBlocks_DistBetweenLinesY
                                             InsPoint = New Point3d(EQPLabelSequence_PosX_NextStart, EQPLabelSequence_PosY_NextStart, 0)
 
-                                            Dim EQPLabelLineHeightDmy As Double = 0
+                                            Dim EQPLabelHeaderHeight As Double = 0
                                             'delete old header object
                                             If BlockRefIDHeader.IsValid AndAlso Not BlockRefIDHeader.IsErased AndAlso EQPLabelBlocksPerLine = 0 Then
                                                 Dim BlockRefHDR As BlockReference = TrAct.GetObject(BlockRefIDHeader, OpenMode.ForWrite)
@@ -722,9 +722,9 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocksCustomer
                                             ' EQPLabelSequence_PosX_NextStart to the header's
                                             ' right edge, so the moved value block lands right
                                             ' after it.
-                                            BlockRefIDHeader = createEquipmentDetailBlocks2_HEADER(TrAct, EQPBlocks, myeqpl.Group, EQPLABELBL_LayerID, EQPLabelSequence_PosX_NextStart, EQPLabelSequence_PosY_NextStart, EQPLabelLineHeightDmy, EQPLABELBL_Scale3d)
+                                            BlockRefIDHeader = createEquipmentDetailBlocks2_HEADER(TrAct, EQPBlocks, myeqpl.Group, EQPLABELBL_LayerID, EQPLabelSequence_PosX_NextStart, EQPLabelSequence_PosY_NextStart, EQPLabelHeaderHeight, EQPLABELBL_Scale3d)
                                             EQPLabelBlocksPerLine = 0
-                                            If EQPLabelLineHeightDmy > PrevEQPLabelLineHeight Then PrevEQPLabelLineHeight = EQPLabelLineHeightDmy 'update max-line-height
+                                            If EQPLabelHeaderHeight > PrevEQPLabelLineHeight Then PrevEQPLabelLineHeight = EQPLabelHeaderHeight 'update max-line-height
                                             InsPoint = New Point3d(EQPLabelSequence_PosX_NextStart, EQPLabelSequence_PosY_NextStart, 0)
 
                                             'Move actual block
@@ -739,10 +739,10 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocksCustomer
                                         End If
 
                                     Else
-                                        MessageAdd2("Error inserting Block (Name '" & BlockName_Prefix & "') / Fehler beim Einfügen des Blocks.", Nothing, CBoxToolsCAD.CBoxConstants.ACADMSG_WARNING, False, Nothing)
+                                        MessageAdd2("Error inserting Block (Name '" & LabelBlockName & "') / Fehler beim Einfügen des Blocks.", Nothing, CBoxToolsCAD.CBoxConstants.ACADMSG_WARNING, False, Nothing)
                                     End If
                                 Else
-                                    MessageAdd2("Blockname '" & BlockName_Prefix & "' for Group: '" & myeqpl.Group & "' not found." & vbNewLine & "Blockname '" & BlockName_Prefix & "' für Gruppe '" & myeqpl.Group & "' nicht gefunden.", Nothing, CBoxToolsCAD.CBoxConstants.ACADMSG_WARNING, False, Nothing)
+                                    MessageAdd2("Blockname '" & LabelBlockName & "' for Group: '" & myeqpl.Group & "' not found." & vbNewLine & "Blockname '" & LabelBlockName & "' für Gruppe '" & myeqpl.Group & "' nicht gefunden.", Nothing, CBoxToolsCAD.CBoxConstants.ACADMSG_WARNING, False, Nothing)
                                 End If
 
                             End If
@@ -769,12 +769,12 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocksCustomer
                                                            ByRef RetNextY As Double,
                                                            ByRef RetHeight As Double,
                                                            ByRef Scale As Scale3d) As ObjectId
-            Dim BlockName_Prefix As String = GroupName & EquipmentDetailBlocks2_BlockSuffixHeader
+            Dim LabelBlockName As String = GroupName & EquipmentDetailBlocks2_BlockSuffixHeader
             Dim BlRefIns As BlockReference = Nothing
             Dim BlRefExtents As Extents3d = New Extents3d
-            If Not getBlockDef(TrAct, Me.pBorderBlRef.Database, BlockName_Prefix, OpenMode.ForRead) Is Nothing Then
+            If Not getBlockDef(TrAct, Me.pBorderBlRef.Database, LabelBlockName, OpenMode.ForRead) Is Nothing Then
                 Dim InsPoint As Point3d = New Point3d(RetNextX, RetNextY, 0)
-                Dim BlRefIDIns As ObjectId = BlockRefInsert(TrAct, InsSpace, BlockName_Prefix, InsPoint, LayID, Scale, 0.0, True, CBoxToolsCAD.CBoxConstants.ACADMSG_STOP)
+                Dim BlRefIDIns As ObjectId = BlockRefInsert(TrAct, InsSpace, LabelBlockName, InsPoint, LayID, Scale, 0.0, True, CBoxToolsCAD.CBoxConstants.ACADMSG_STOP)
                 If BlRefIDIns.IsValid Then
                     BlRefIns = TrAct.GetObject(BlRefIDIns, OpenMode.ForRead)
                     BlRefExtents = BlRefIns.GeometricExtents
@@ -784,10 +784,10 @@ Public Class AcScriptObjects_USERSPECDALVOVO_EQPLabelBlocksCustomer
 
                     Return BlRefIns.ObjectId
                 Else
-                    MessageAdd2("Error inserting Block (Name '" & BlockName_Prefix & "') / Fehler beim Einfügen des Blocks.", Nothing, CBoxToolsCAD.CBoxConstants.ACADMSG_WARNING, False, Nothing)
+                    MessageAdd2("Error inserting Block (Name '" & LabelBlockName & "') / Fehler beim Einfügen des Blocks.", Nothing, CBoxToolsCAD.CBoxConstants.ACADMSG_WARNING, False, Nothing)
                 End If
             Else
-                MessageAdd2("Blockname '" & BlockName_Prefix & "' for Group: '" & GroupName & "' not found." & vbNewLine & "Blockname '" & BlockName_Prefix & "' für Gruppe '" & GroupName & "' nicht gefunden.", Nothing, CBoxToolsCAD.CBoxConstants.ACADMSG_WARNING, False, Nothing)
+                MessageAdd2("Blockname '" & LabelBlockName & "' for Group: '" & GroupName & "' not found." & vbNewLine & "Blockname '" & LabelBlockName & "' für Gruppe '" & GroupName & "' nicht gefunden.", Nothing, CBoxToolsCAD.CBoxConstants.ACADMSG_WARNING, False, Nothing)
             End If
             Return Nothing
 

@@ -13,17 +13,17 @@ Friend Class EQPLabelBlockGlobals
 
     Public Overrides Function EditValue(context As System.ComponentModel.ITypeDescriptorContext, provider As System.IServiceProvider, value As Object) As Object
 
-      Dim tmp_DwgName As String = ""
+      Dim DrawingName As String = ""
       ' Only when value is not an existing file is the current drawing's path passed on, so the
       ' dialog opens in the drawing's folder.
       If My.Computer.FileSystem.FileExists(value.ToString()) = False Then
         If Not TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcadDocDatabase_Current Is Nothing Then
-          tmp_DwgName = TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcadDocDatabase_Current.Filename
+          DrawingName = TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcadDocDatabase_Current.Filename
         End If
       End If
-      Dim rstr As String = getFileNameXLSX(value.ToString().Trim(), tmp_DwgName)
-      If rstr.Trim().Length > 0 Then
-        Return rstr
+      Dim SelectedFileName As String = getFileNameXLSX(value.ToString().Trim(), DrawingName)
+      If SelectedFileName.Trim().Length > 0 Then
+        Return SelectedFileName
       End If
       ' A cancelled dialog returns an empty string, so the base editor keeps the existing value.
       Return MyBase.EditValue(context, provider, value)
